@@ -116,7 +116,7 @@ Public Class CalculatorTests
 
     <Fact>
     Public Sub SamplesAreGradedPerGroup()
-        Dim result = Grade(Run(Nothing, Nothing, Nothing, Sample(25, 22, 32), Sample(25, 40, Inf), Sample(Inf, 33, Inf)))
+        Dim result = Grade(Run(Nothing, Nothing, Nothing, Sample(25, 22, 32), Sample(25, 40, Inf), Sample(Inf, 33, Inf), Sample(25, 33, Inf)))
 
         Dim samples = result.SamplesResults
         AssertGrade("Positive", False, Nothing, Nothing, Res(samples(0), "Res1"))
@@ -125,6 +125,7 @@ Public Class CalculatorTests
         AssertGrade("Negative", False, Nothing, Nothing, Res(samples(1), "Res2"))
         AssertGrade("Invalid", True, "IC failed", "ВКО не прошёл", Res(samples(2), "Res1"))
         AssertGrade("Invalid", True, "IC failed", "ВКО не прошёл", Res(samples(2), "Res2"))
+        AssertGrade("Controversial", True, "Take the sample again", "Перевзять пробу", Res(samples(3), "Res1"))
     End Sub
 
     <Fact>
