@@ -44,7 +44,7 @@ Public Class Calculator
         If (context.SourceMeasuredValues.ReagentValues.ContainsKey("Kminus")) Then
             ' A missing key or an empty list leaves Reagents.Kminus as Nothing. The grading then
             ' skips Kminus, and no "Kminus" entry reaches the result.
-            If (Not context.SourceMeasuredValues.ReagentValues("Kminus") Is Nothing) And context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If (Not context.SourceMeasuredValues.ReagentValues("Kminus") Is Nothing) AndAlso context.SourceMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 ' The upper bound is Count - 1, giving one element per measure in enumeration
                 ' order.
                 SrcRunResults.Reagents.Kminus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Kminus").Count - 1) {}
@@ -104,7 +104,7 @@ Public Class Calculator
         End If
         ' Kplus wells are copied by the same rules as Kminus.
         If (context.SourceMeasuredValues.ReagentValues.ContainsKey("Kplus")) Then
-            If (Not context.SourceMeasuredValues.ReagentValues("Kplus") Is Nothing) And context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If (Not context.SourceMeasuredValues.ReagentValues("Kplus") Is Nothing) AndAlso context.SourceMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 SrcRunResults.Reagents.Kplus = New MeasureData(context.SourceMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.SourceMeasuredValues.ReagentValues("Kplus")
@@ -152,7 +152,7 @@ Public Class Calculator
         End If
         ' OKOminus wells are copied by the same rules as Kminus.
         If (context.SourceMeasuredValues.ReagentValues.ContainsKey("OKOminus")) Then
-            If (Not context.SourceMeasuredValues.ReagentValues("OKOminus") Is Nothing) And context.SourceMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
+            If (Not context.SourceMeasuredValues.ReagentValues("OKOminus") Is Nothing) AndAlso context.SourceMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
                 SrcRunResults.Reagents.OKOminus = New MeasureData(context.SourceMeasuredValues.ReagentValues("OKOminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.SourceMeasuredValues.ReagentValues("OKOminus")
@@ -263,7 +263,7 @@ Public Class Calculator
         Dim ProcRunResults As New RunResultsData
         ' The processed copy follows the same rules as the source copy.
         If (context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kminus")) Then
-            If (Not context.ProcessedMeasuredValues.ReagentValues("Kminus") Is Nothing) And context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If (Not context.ProcessedMeasuredValues.ReagentValues("Kminus") Is Nothing) AndAlso context.ProcessedMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 ProcRunResults.Reagents.Kminus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.ProcessedMeasuredValues.ReagentValues("Kminus")
@@ -310,7 +310,7 @@ Public Class Calculator
             End If
         End If
         If (context.ProcessedMeasuredValues.ReagentValues.ContainsKey("Kplus")) Then
-            If (Not context.ProcessedMeasuredValues.ReagentValues("Kplus") Is Nothing) And context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If (Not context.ProcessedMeasuredValues.ReagentValues("Kplus") Is Nothing) AndAlso context.ProcessedMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 ProcRunResults.Reagents.Kplus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.ProcessedMeasuredValues.ReagentValues("Kplus")
@@ -357,7 +357,7 @@ Public Class Calculator
             End If
         End If
         If (context.ProcessedMeasuredValues.ReagentValues.ContainsKey("OKOminus")) Then
-            If (Not context.ProcessedMeasuredValues.ReagentValues("OKOminus") Is Nothing) And context.ProcessedMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
+            If (Not context.ProcessedMeasuredValues.ReagentValues("OKOminus") Is Nothing) AndAlso context.ProcessedMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
                 ProcRunResults.Reagents.OKOminus = New MeasureData(context.ProcessedMeasuredValues.ReagentValues("OKOminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.ProcessedMeasuredValues.ReagentValues("OKOminus")
@@ -463,7 +463,7 @@ Public Class Calculator
         Dim FiltRunResults As New RunResultsData
         ' ExecuteCalculate takes its Ct values and checks from this filtered copy.
         If (context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kminus")) Then
-            If (Not context.FilteredMeasuredValues.ReagentValues("Kminus") Is Nothing) And context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
+            If (Not context.FilteredMeasuredValues.ReagentValues("Kminus") Is Nothing) AndAlso context.FilteredMeasuredValues.ReagentValues("Kminus").Count > 0 Then
                 FiltRunResults.Reagents.Kminus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Kminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.FilteredMeasuredValues.ReagentValues("Kminus")
@@ -510,7 +510,7 @@ Public Class Calculator
             End If
         End If
         If (context.FilteredMeasuredValues.ReagentValues.ContainsKey("Kplus")) Then
-            If (Not context.FilteredMeasuredValues.ReagentValues("Kplus") Is Nothing) And context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0 Then
+            If (Not context.FilteredMeasuredValues.ReagentValues("Kplus") Is Nothing) AndAlso context.FilteredMeasuredValues.ReagentValues("Kplus").Count > 0 Then
                 FiltRunResults.Reagents.Kplus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("Kplus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.FilteredMeasuredValues.ReagentValues("Kplus")
@@ -557,7 +557,7 @@ Public Class Calculator
             End If
         End If
         If (context.FilteredMeasuredValues.ReagentValues.ContainsKey("OKOminus")) Then
-            If (Not context.FilteredMeasuredValues.ReagentValues("OKOminus") Is Nothing) And context.FilteredMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
+            If (Not context.FilteredMeasuredValues.ReagentValues("OKOminus") Is Nothing) AndAlso context.FilteredMeasuredValues.ReagentValues("OKOminus").Count > 0 Then
                 FiltRunResults.Reagents.OKOminus = New MeasureData(context.FilteredMeasuredValues.ReagentValues("OKOminus").Count - 1) {}
                 Dim i As Integer = 0
                 For Each Measure In context.FilteredMeasuredValues.ReagentValues("OKOminus")
@@ -1122,7 +1122,7 @@ Public Class Calculator
 
         ' This test runs before the threshold lookup, so a channel with no Ct gets 4 even when the
         ' thresholds are unset.
-        If Double.IsPositiveInfinity(channel.Ct) Then
+        If InfinityCheck(channel) Then
             Return 4
         End If
         Dim CtResMin, CtResMax As Double
@@ -1406,15 +1406,16 @@ Public Class Calculator
             ' to it.
             GrCtRes_1 = 0
             GrCtRes_2 = 0
+            SampleVKOError = False
             For Each Point In FilteredRunResults.Samples(j).All.Values
                 If Not Point Is Nothing Then
                     For Each C As ChannelData In Point.All.Values
                         If Not C Is Nothing Then
                             If C.Info.IsVko Then
-                                ' The VKO check fails when the Ct is +Infinity or above CtVKO.
+                                ' The VKO check fails when there is no Ct or it is above CtVKO.
                                 ' When a sample has several VKO channels, the last one enumerated
                                 ' decides, because the flag is assigned, not combined.
-                                SampleVKOError = Double.IsPositiveInfinity(C.Ct) Or C.Ct > SerieValues.CtVKO
+                                SampleVKOError = InfinityCheck(C) Or C.Ct > SerieValues.CtVKO
                             Else
                                 If C.Info.TestDetecting = "Res1" Then
                                     'определяем, какой из случаев имеет место для образца ОИ по группе каналов FAM, HEX  или JOE посредством присвоения ей значения 1, 2 или 3, в зависимости от:

@@ -66,7 +66,10 @@ Public Class CalculatorTests
 
     <Fact>
     Public Sub CtOfZeroIsDataForTheRunButNoCtForTheControlsThatArePresent()
-        Dim result = Grade(Run({Well(0, 0, 0)}, Nothing, Nothing, Sample(Inf, Inf, Inf)))
+        Dim context = Run({Well(0, 0, 0)}, Nothing, Nothing, Sample(Inf, Inf, Inf))
+        context.FilteredMeasuredValues.ReagentValues("Kplus") = Nothing
+
+        Dim result = Grade(context)
 
         Assert.Equal(E_RunStatus.Ok, result.RunStatus)
         Assert.Equal({"Kminus"}, result.ReagentResults.Keys.ToArray())
@@ -116,7 +119,11 @@ Public Class CalculatorTests
 
     <Fact>
     Public Sub SamplesAreGradedPerGroup()
-        Dim result = Grade(Run(Nothing, Nothing, Nothing, Sample(25, 22, 32), Sample(25, 40, Inf), Sample(Inf, 33, Inf), Sample(25, 33, Inf)))
+        Dim noResCt = Sample(25, 22, 22)
+        noResCt.Points("Mix1").Channels("Yellow").Values.Remove("Ct")
+        Dim noVkoCt = Sample(25, 33, Inf)
+        noVkoCt.Points("Mix1").Channels("Green").Values.Remove("Ct")
+        Dim result = Grade(Run(Nothing, Nothing, Nothing, Sample(25, 22, 32), Sample(25, 40, Inf), Sample(Inf, 33, Inf), Sample(25, 33, Inf), noResCt, noVkoCt))
 
         Dim samples = result.SamplesResults
         AssertGrade("Positive", False, Nothing, Nothing, Res(samples(0), "Res1"))
@@ -126,6 +133,8 @@ Public Class CalculatorTests
         AssertGrade("Invalid", True, "IC failed", "ВКО не прошёл", Res(samples(2), "Res1"))
         AssertGrade("Invalid", True, "IC failed", "ВКО не прошёл", Res(samples(2), "Res2"))
         AssertGrade("Controversial", True, "Take the sample again", "Перевзять пробу", Res(samples(3), "Res1"))
+        AssertGrade("Negative", False, Nothing, Nothing, Res(samples(4), "Res1"))
+        AssertGrade("Invalid", True, "IC failed", "ВКО не прошёл", Res(samples(5), "Res1"))
     End Sub
 
     <Fact>
