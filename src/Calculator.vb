@@ -1823,7 +1823,7 @@ Public Class Calculator
         ''' <summary>
         ''' Starts at the enum's zero value. ExecuteCalculate sets Ok or Error_NoData explicitly.
         ''' </summary>
-        Public RunStatus As E_RunStatus = New E_RunStatus
+        Public RunStatus As E_RunStatus
         Public RunComment1 As String
         Public RunComment2 As String
     End Class
