@@ -1393,7 +1393,6 @@ Public Class Calculator
         '*****************************************************************************
         RetData.Samples = New EndResultData(FilteredRunResults.Samples.Length - 1) {}
         Dim SampleVKOError As Boolean = False
-        Dim SampleCtError As Boolean = False
 
         Dim GrCtRes_1 As Integer = 0
         Dim GrCtRes_2 As Integer = 0
