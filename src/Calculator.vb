@@ -1159,23 +1159,23 @@ Public Class Calculator
         '*****************************************************************************
         Dim RetData As New EndResultsData
         RetData.RunStatus = E_RunStatus.Ok
-        Dim tmpBoolOK As Boolean = False
+        Dim HasData As Boolean = False
         ' Any control or sample with at least one channel whose Ct is not +Infinity counts as
         ' data. The reagent arrays may be Nothing, and the array overload returns False for those.
-        tmpBoolOK = tmpBoolOK Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.Kminus)
-        tmpBoolOK = tmpBoolOK Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.Kplus)
-        tmpBoolOK = tmpBoolOK Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.OKOminus)
+        HasData = HasData Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.Kminus)
+        HasData = HasData Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.Kplus)
+        HasData = HasData Or Me.CheckCtForNotNull(FilteredRunResults.Reagents.OKOminus)
         Dim j As Integer = 0
         ' The loop stops at the first sample with data. It is skipped entirely when a control
         ' already had data.
-        While j < FilteredRunResults.Samples.Length And (Not tmpBoolOK)
-            tmpBoolOK = tmpBoolOK Or Me.CheckCtForNotNull(FilteredRunResults.Samples(j))
+        While j < FilteredRunResults.Samples.Length And (Not HasData)
+            HasData = HasData Or Me.CheckCtForNotNull(FilteredRunResults.Samples(j))
             j += 1
         End While
         ' With no data anywhere, the method returns before any result array is built.
         ' RetData.Samples and all reagent arrays stay Nothing, and Calculate checks each of them
         ' for Nothing before mapping.
-        If Not tmpBoolOK Then
+        If Not HasData Then
             RetData.RunStatus = E_RunStatus.Error_NoData
             RetData.RunComment1 = SerieValues.NoDataErrorMessageEng
             RetData.RunComment2 = SerieValues.NoDataErrorMessageRus
